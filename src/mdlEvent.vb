@@ -144,6 +144,24 @@ Partial Module mdlEvent
         heroespanel.ShowAll(ch1)
         heroespanel.ShowAll(ch2)
     End Sub
+    ''' <summary>
+    ''' The new hero shows in the next frame.
+    ''' </summary>
+    Public Sub AddHero(ByVal charanum As Integer, ByVal lvnum As Integer)
+        Heroes.AddHero(charanum, lvnum)
+        heroespanel(Heroes.HeroLen - 1) = True
+        heroespanel.ShowAll(Heroes.HeroLen - 1)
+    End Sub
+    ''' <summary>
+    ''' The last frame hides, and the frames from index on show who now stands in them.
+    ''' </summary>
+    Public Sub RemoveHero(ByVal index As Integer)
+        Heroes.RemoveHero(index)
+        heroespanel(Heroes.HeroLen) = False
+        For i As Integer = index To Heroes.HeroLen - 1
+            heroespanel.ShowAll(i)
+        Next i
+    End Sub
     '戦闘生成
     Public Sub EveGenerateFight(ByVal epartynum As Integer)
         If EStart() = True Then

@@ -154,6 +154,20 @@ Module mdlMain
         SWORD = 1
     End Enum
 
+    ''' <summary>
+    ''' TItem.Kind: the equipment kinds follow the equipment slots (武器 0, 鎧 1, 兜 2, 盾 3, 装飾品 4);
+    ''' 5 and 6 heal HP and MP. Kind 8, read as a number, cures an ailment.
+    ''' </summary>
+    Public Enum ITEMKIND
+        WEAPON = 0
+        PROTECTOR = 1
+        ACCESSORY1 = 2
+        SHIELD = 3
+        ACCESSORY2 = 4
+        RECOVER_HP = 5
+        RECOVER_SP = 6
+    End Enum
+
 
     ''' <summary>
     ''' Values after NONE count up from 1 in declaration order; inserting a member renumbers all
