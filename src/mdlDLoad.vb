@@ -126,6 +126,96 @@ Module mdlDLoad
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The inverse of DataSave: reads the bytes in the order DataSave wrote them. The place is
+    ''' applied after the file is closed, because loading the map restarts the key. A row with no
+    ''' file brings back the start choice.
+    ''' </summary>
+    Public Sub DataLoad(ByVal Num As Integer)
+        Dim j As Integer, k As Integer, n As Integer
+        Dim g As Byte
+        Dim m As Byte, x As Byte, y As Byte
+        Dim fs As System.IO.FileStream
+
+        Dim f As String = New String("0"c, 2 - Len(CType(Num, String))) & Num.ToString()
+        f = System.Windows.Forms.Application.StartupPath & "\data\d" & f & ".dat"
+        If Dir(f) = "" Then
+            ResetGame()
+            Exit Sub
+        End If
+
+        Try
+            fs = New System.IO.FileStream(f, System.IO.FileMode.Open)
+            FRNum = fs.ReadByte()
+
+            For j = 0 To UBound(Switch)
+                Switch(j) = DataGet(fs)
+            Next j
+            For j = 0 To UBound(SwitchB) Step 8
+                g = DataGet(fs)
+                For k = 0 To 7
+                    SwitchB(j + k) = (g And (1 << k)) <> 0
+                Next k
+            Next
+
+            Heroes.InitializeHeroes()
+            n = DataGet(fs)
+            For j = 0 To n - 1
+                Dim lv As Integer = DataGet(fs)
+                Dim exp As Integer = DataGet(fs)
+                exp += DataGet(fs) * 256
+                exp += DataGet(fs) * 32768
+                exp += DataGet(fs) * 8388608
+                Dim hp As Integer = DataGet(fs)
+                hp += DataGet(fs) * 256
+                Dim mp As Integer = DataGet(fs)
+                mp += DataGet(fs) * 256
+                Dim equip(5) As Integer
+                For k = 0 To 5
+                    equip(k) = DataGet(fs)
+                Next k
+                Heroes.AddHero(DataGet(fs), lv)
+                Heroes.Hero(j).Exp = exp
+                Heroes.Hero(j).HP = hp
+                Heroes.Hero(j).MP = mp
+                For k = 0 To 5
+                    Heroes.Hero(j).SetEquipItem(k, equip(k))
+                Next k
+                Heroes.Hero(j).SetEquipValue()
+            Next j
+
+            m = DataGet(fs)
+            x = DataGet(fs)
+            y = DataGet(fs)
+
+            g = DataGet(fs)
+            SetWaveBool((g And 1) <> 0)
+            SetMidiBool((g And 2) <> 0)
+            SpeedNum = g \ 4
+            SpeedSet()
+
+            Heroes.HMoney = DataGet(fs)
+            Heroes.HMoney += DataGet(fs) * 256
+            Heroes.HMoney += DataGet(fs) * 65536
+            n = DataGet(fs)
+            ReDim Heroes.HItem(n - 1)
+            For j = 0 To n - 1
+                Heroes.HItem(j).Index = DataGet(fs)
+                Heroes.HItem(j).Num = DataGet(fs)
+                Heroes.HItem(j).Num += DataGet(fs) * 256
+            Next j
+            Heroes.HItemLen = n
+        Finally
+            fs.Close()
+        End Try
+
+        For j = 0 To 3
+            heroespanel(j) = j < Heroes.HeroLen
+            If j < Heroes.HeroLen Then heroespanel.ShowAll(j)
+        Next j
+        MapMove(EMANI.NONE, m, x, y)
+    End Sub
+
     Public Sub EnemyLoad()
         Dim f As String
         Dim g As Byte
