@@ -192,7 +192,10 @@ Partial Module mdlEvent
     Public Sub GetItem(ByVal index As Integer, ByVal num As Integer, ByVal switchBNum As Integer)
         If SwitchB(switchBNum) = True Then
             MsgSet("もう何もない。")
-            EStart()
+            ' A step for each item and one for the flag, as the other branch takes.
+            For i As Integer = 0 To num
+                EStart()
+            Next i
         Else
             GetItem(index, num)
             SwitchSetB(switchBNum, True)
@@ -226,6 +229,9 @@ Partial Module mdlEvent
     Public Function GetM(ByVal Num As Integer, ByVal SwitchBNum As Integer) As Integer
         If SwitchB(SwitchBNum) = True Then
             MsgSet("もう何もない。")
+            ' The money and the flag take a step each in the other branch.
+            EStart()
+            EStart()
         Else
             MsgSet(Num & "サニーを手に入れた!!")
             MoneySet(Num)
