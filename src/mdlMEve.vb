@@ -20,6 +20,7 @@ Module mdlMEve
             heroespanel(i) = False
         Next i
         MenuReset(True)
+        FraMode = False
         frmMain.fraStatus.Visible = False
         StaMode = 0
         FightBool = False : EFightBool = False : MAni = EMANI.NONE : FAni = EFANI.NONE
