@@ -84,7 +84,7 @@ Public Class HeroInfo
     Public Sub SetEquipValue()
         Dim defSum As Integer = 0
 
-        If IArm > 0 Then EStr = Item(IArm - 1).Num
+        If IArm > 0 Then EStr = Item(IArm - 1).Num Else EStr = 0
         If IArmor > 0 Then defSum += Item(IArmor - 1).Num
         If IHelmet > 0 Then defSum += Item(IHelmet - 1).Num
         If IShield > 0 Then defSum += Item(IShield - 1).Num

@@ -218,6 +218,9 @@ Module mdlFight
                 Case EMAGICKIND.SUP_STR, EMAGICKIND.SUP_DEF, EMAGICKIND.SUP_FAST, EMAGICKIND.SUP_MSTR, EMAGICKIND.SUP_MDEF '能力アップ系魔法
                     [CStr] = "誰に魔法をかけますか？"
                     CEnemy = False
+                Case EMAGICKIND.ESCAPE '逃げる魔法
+                    CConf = False
+                    SetAction(IndexP, Heroes.Hero(IndexP).HMagic(IndexM), FightInfo.FIGHT_ACT.Escape, 0)
                 Case EMAGICKIND.TELEPORT, EMAGICKIND.OTHER 'DQ4市/洞窟からの脱出魔法
                     MsgSet("この魔法は戦闘中は使えません。")
                     CConf = False
@@ -1441,17 +1444,14 @@ Module mdlFight
                         ' The first stack holding this item is removed. If none is left because an
                         ' earlier hero in the same turn used it, the effect is cancelled and shown
                         ' as a miss.
-                        For i = 0 To Heroes.HItemLen - 1
-                            If Heroes.HItem(i).Index = FightChara(Index).Action.Index Then
-                                Heroes.RemoveItem(i)
-                                Exit For
-                            End If
-                            If i = Heroes.HItemLen - 1 Then
-                                frmMain.lblMain.Text = Item(FightChara(Index).Action.Index).Name & "はすでに使われてしまった!!"
-                                FightChara(ObjI).Damage.Value = 0
-                                FightChara(ObjI).Damage.IsMissed = True
-                            End If
-                        Next i
+                        i = Heroes.SearchItem(FightChara(Index).Action.Index)
+                        If i >= 0 Then
+                            Heroes.RemoveItem(i)
+                        Else
+                            frmMain.lblMain.Text = Item(FightChara(Index).Action.Index).Name & "はすでに使われてしまった!!"
+                            FightChara(ObjI).Damage.Value = 0
+                            FightChara(ObjI).Damage.IsMissed = True
+                        End If
                     End If
 
                 Case FightInfo.FIGHT_ACT.UseMagic
@@ -1954,6 +1954,9 @@ Module mdlFight
         End If
 
         FightResult = fr
+        ' Experience and money of enemies felled in a fight that was not won are lost with it.
+        GExp = 0
+        GMoney = 0
 
         FightBool = False
         EveMode = 0

@@ -1,0 +1,7 @@
+<SetUpFixture>
+Public Class Setup
+    <OneTimeSetUp>
+    Public Sub StartProgram()
+        Game.Start()
+    End Sub
+End Class
