@@ -47,6 +47,7 @@ Public Module Game
     Public Sub Press(ByVal ParamArray keys() As Keys)
         For Each k As Keys In keys
             KeyDownMethod.Invoke(frmMain, New Object() {New KeyEventArgs(k)})
+            If frmMain.IsDisposed Then Exit Sub
             KeyUpMethod.Invoke(frmMain, New Object() {New KeyEventArgs(k)})
             Tick()
             Settle()
@@ -72,13 +73,14 @@ Public Module Game
         MapMove(EMANI.NONE, m, x, y)
     End Sub
 
-    ''' <summary>Opens the menu and picks entry, then sub (a hero or a system command).</summary>
-    Public Sub Menu(ByVal entry As Integer, ByVal sub_ As Integer)
+    ''' <summary>Opens the menu and picks entry, then sub (a hero or a system command) where it has one.</summary>
+    Public Sub Menu(ByVal entry As Integer, Optional ByVal sub_ As Integer = -1)
         Press(Keys.Space)
         For i As Integer = 1 To entry
             Press(Keys.Down)
         Next i
         Press(Keys.Space)
+        If sub_ < 0 Then Exit Sub
         For i As Integer = 1 To sub_
             Press(Keys.Down)
         Next i
