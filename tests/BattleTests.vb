@@ -80,6 +80,24 @@ Public Class BattleTests
     End Sub
 
     <Test>
+    Public Sub PoisonHurtsAtTheEndOfEachTurnUntil毒消しCuresIt()
+        Heroes.AddItem(16)
+        Seed(12)
+        Encounter()
+        For Each e As FightInfo In FEnemy
+            e.Str = 0
+        Next e
+        FChara(0).Poison = True
+        Fight(Sub() Press(Keys.Down, Keys.Down, Keys.Down, Keys.Space), Function() Heroes.Hero(0).HP < 999 AndAlso MnuNum = 1)
+        Assert.That(Heroes.Hero(0).HP, [Is].AtMost(999 - 100))
+        Dim hp As Integer = Heroes.Hero(0).HP
+        Fight(Sub() Press(Keys.Down, Keys.Space, Keys.Space, Keys.Space, Keys.Space), Function() Heroes.HItemLen = 0 AndAlso MnuNum = 1)
+        Assert.That(FChara(0).Poison, [Is].False)
+        Assert.That(Heroes.Hero(0).HP, [Is].GreaterThan(hp - 100))
+        Fight()
+    End Sub
+
+    <Test>
     Public Sub EscapeInTheHeroMenuGoesBackToThePreviousHero()
         AddHero(1, 1)
         Seed(10)

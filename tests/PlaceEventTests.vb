@@ -196,7 +196,10 @@ Public Class PlaceEventTests
     End Sub
 
     <Test>
-    Public Sub TheFieldsEdgeKeepsThePlayerAndOtherEdgesLeadToTheField()
+    Public Sub WallsAndTheFieldsEdgeKeepThePlayerAndOtherEdgesLeadToTheField()
+        Place(1, 8, 7)
+        Press(Keys.Down)
+        Assert.That(New Integer() {PPlace.X, PPlace.Y, PPlace.Drc}, [Is].EqualTo(New Integer() {8, 7, 0}))
         Place(1, 0, 2)
         Press(Keys.Left)
         Assert.That(New Integer() {PPlace.M, PPlace.X, PPlace.Y}, [Is].EqualTo(New Integer() {1, 0, 2}))
