@@ -150,8 +150,8 @@ Module mdlMEve
                 SwitchEvent(2)
             Case "4:5,14"
                 GetItem(17, 1, 2)
-                MsgSet("鍵には扉の絵が彫られている。")
-                MsgSet("どこかの扉の鍵のようだ。")
+                MsgSet("宝箱の底に扉の絵が彫られている。")
+                MsgSet("この森のどこかに扉があるようだ。")
             Case "4:20,8"
                 EveDoorKey(20, 8, MapData.MDungeon, 2)
             Case "4:30,2"
