@@ -174,7 +174,7 @@ Module mdlDLoad
                 For k = 0 To 5
                     equip(k) = DataGet(fs)
                 Next k
-                Heroes.AddHero(DataGet(fs), lv)
+                AddHero(DataGet(fs), lv)
                 Heroes.Hero(j).Exp = exp
                 Heroes.Hero(j).HP = hp
                 Heroes.Hero(j).MP = mp
@@ -182,6 +182,7 @@ Module mdlDLoad
                     Heroes.Hero(j).SetEquipItem(k, equip(k))
                 Next k
                 Heroes.Hero(j).SetEquipValue()
+                heroespanel.ShowHPMP(j)
             Next j
 
             m = DataGet(fs)
@@ -209,10 +210,6 @@ Module mdlDLoad
             fs.Close()
         End Try
 
-        For j = 0 To 3
-            heroespanel(j) = j < Heroes.HeroLen
-            If j < Heroes.HeroLen Then heroespanel.ShowAll(j)
-        Next j
         MapMove(EMANI.NONE, m, x, y)
     End Sub
 
