@@ -16,10 +16,10 @@ Public Class GraphicsInfo
 
     <StructLayout(LayoutKind.Sequential)> _
  Public Structure RECT
-        Public Left As Long
-        Public Top As Long
-        Public Right As Long
-        Public Bottom As Long
+        Public Left As Integer
+        Public Top As Integer
+        Public Right As Integer
+        Public Bottom As Integer
     End Structure
 
     <DllImport("gdi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -36,6 +36,9 @@ Public Class GraphicsInfo
     End Function
     <DllImport("gdi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
    Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+    End Function
+    <DllImport("gdi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
+    Private Shared Function DeleteDC(ByVal hdc As IntPtr) As Boolean
     End Function
     <DllImport("gdi32", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function CreateEllipticRgnIndirect(ByRef lpRect As RECT) As IntPtr
@@ -87,10 +90,10 @@ Public Class GraphicsInfo
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         'Device Context
-        DeleteObject(hMapchipS)
-        DeleteObject(hPBaseS)
-        DeleteObject(hEnemyS)
-        DeleteObject(hFAniS)
+        DeleteDC(hMapchipS)
+        DeleteDC(hPBaseS)
+        DeleteDC(hEnemyS)
+        DeleteDC(hFAniS)
 
         'Handle of BitmapOnMemory
         DeleteObject(hMapchip)
@@ -157,7 +160,9 @@ Public Class GraphicsInfo
 		Dim txg As Graphics = Nothing
 		Try
 			txg = Graphics.FromImage(img)
-			txg.FillEllipse(New System.Drawing.SolidBrush(System.Drawing.ColorTranslator.FromWin32(color)), x1, y1, x2 - x1 + 1, y2 - y1 + 1)
+			Using br As New System.Drawing.SolidBrush(System.Drawing.ColorTranslator.FromWin32(color))
+				txg.FillEllipse(br, x1, y1, x2 - x1 + 1, y2 - y1 + 1)
+			End Using
         Finally
             If txg IsNot Nothing Then txg.Dispose()
         End Try
@@ -173,7 +178,7 @@ Public Class GraphicsInfo
             APILine(xhdc, ColorTranslator.ToWin32(pic.BackColor), 0, 0, pic.Width, pic.Height)
         Finally
             ' The HDC is released before the Graphics is disposed.
-            xg.ReleaseHdc(xhdc)
+            If xg IsNot Nothing Then xg.ReleaseHdc(xhdc)
             If xg IsNot Nothing Then xg.Dispose()
         End Try
     End Sub
