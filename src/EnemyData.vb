@@ -282,7 +282,7 @@ Public Class EnemyData
                 End If
             Case 36 '骨竜
                 Dim num As Single = Int(Rnd() * 8)
-                If num = 0 OrElse num = 1 Then
+                If num = 0 Then
                     magic = 2
                 ElseIf num = 1 Then
                     magic = 5

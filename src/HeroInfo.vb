@@ -122,7 +122,7 @@ Public Class HeroInfo
     End Function
 
     Public Function InitLearnedMagic() As Integer
-        InitLearnedMagic(Level)
+        Return InitLearnedMagic(Level)
     End Function
 
     ''' <summary>

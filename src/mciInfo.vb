@@ -96,6 +96,8 @@ Public Class mciInfo : Implements IDisposable
         Public Sub RepeatFile()
             If flagLoop = True Then
                 If playing = True And enabled = True Then
+                    ' A finished file stands at its end, so a repeat always starts over.
+                    If flagFromStart = False Then mci.mciSendStringShort("seek " & aliasName & " to start")
                     PlayFileFromStart()
                 End If
             End If

@@ -765,7 +765,7 @@ RemovePeople:
         frmMain.lblMenuS(0).BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
         frmMain.lblMenuS(0).ForeColor = System.Drawing.Color.FromArgb(255, 255, 255)
         For i = 1 To 3
-            frmMain.lblMenuS(i).BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
+            frmMain.lblMenuS(i).BackColor = System.Drawing.ColorTranslator.FromWin32(&HC0FFFF)
             frmMain.lblMenuS(i).ForeColor = System.Drawing.Color.FromArgb(0, 0, 0)
             If frmMain.lblMenuS(i).Text = "" Then
                 frmMain.lblMenuS(i).Visible = False

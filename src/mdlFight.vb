@@ -1987,7 +1987,7 @@ Module mdlFight
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub FallItem()
-        Dim ItemI As Integer
+        Dim ItemI As Integer = -1
 
         If EStart() Then
             ItemI = -1
