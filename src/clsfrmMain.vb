@@ -216,7 +216,7 @@ Public Class clsfrmMain
 						MenuReset(False)
 						' Restores the highlight on the top-level entry the submenu was opened
 						' from.
-						lblMenu(MChosen(0)).BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
+						lblMenu(MChosen(0)).BackColor = System.Drawing.ColorTranslator.FromWin32(ChosenColor)
 						lblMenu(MChosen(0)).ForeColor = System.Drawing.Color.FromArgb(&HFF, &HFF, &HFF)
 					ElseIf FraMode Then
 						If PPlace.M <> 0 Then
@@ -580,11 +580,11 @@ Public Class clsfrmMain
 									' the first sprite row and painting from the second, or the
 									' third when the value is negative; a miss is one glyph 60
 									' pixels wide at x 150, drawn once.
-									GraphicsInfo.BitBlt(hDC, i, n, PicW * 4, PicH, gra.hFAniS, 150, 0, &H8800C6)
-									GraphicsInfo.BitBlt(hDC, i, n, PicW * 4, PicH, gra.hFAniS, 150, PicH + (PlusMinus * PicH), &HEE0086)
+									GraphicsInfo.BitBlt(hDC, i, n, PicW * 4, PicH, gra.hFAniS, 150, 0, SRCAND)
+									GraphicsInfo.BitBlt(hDC, i, n, PicW * 4, PicH, gra.hFAniS, 150, PicH + (PlusMinus * PicH), SRCPAINT)
 								Else
-									GraphicsInfo.BitBlt(hDC, i, n, PicW, PicH, gra.hFAniS, q * PicW, 0, &H8800C6)
-									GraphicsInfo.BitBlt(hDC, i, n, PicW, PicH, gra.hFAniS, q * PicW, PicH + (PlusMinus * PicH), &HEE0086)
+									GraphicsInfo.BitBlt(hDC, i, n, PicW, PicH, gra.hFAniS, q * PicW, 0, SRCAND)
+									GraphicsInfo.BitBlt(hDC, i, n, PicW, PicH, gra.hFAniS, q * PicW, PicH + (PlusMinus * PicH), SRCPAINT)
 								End If
 							Finally
 								gr.ReleaseHdc(hDC)
@@ -617,10 +617,10 @@ Public Class clsfrmMain
 						If FightChara(TurnIndex).GetAttackStyle = 1 Then
 							' Height 24*(3-FAniCount) grows the strike from 24 to 48 pixels over
 							' its two frames.
-							GraphicsInfo.BitBlt(hDC, i, n, 48, 24 * (2 - FAniCount + 1), gra.hFAniS, 0, 60, &HEE0086)
+							GraphicsInfo.BitBlt(hDC, i, n, 48, 24 * (2 - FAniCount + 1), gra.hFAniS, 0, 60, SRCPAINT)
 						Else
 							q = 1
-							GraphicsInfo.BitBlt(hDC, i, n, 48, 48, gra.hFAniS, ((q Mod 2) * 96) + ((FAniCount Mod 2) * 48), (q \ 2) * 48 + 60, &HEE0086)
+							GraphicsInfo.BitBlt(hDC, i, n, 48, 48, gra.hFAniS, ((q Mod 2) * 96) + ((FAniCount Mod 2) * 48), (q \ 2) * 48 + 60, SRCPAINT)
 						End If
 					Finally
 						gr.ReleaseHdc(hDC)
@@ -690,7 +690,7 @@ Public Class clsfrmMain
                                 ' Cell k of the effect sheet is at x (k Mod 2)*96, plus 48 on
                                 ' alternate frames, and y (k\2)*48+60: k 5 gives x 96 or 144 and y
                                 ' 156.
-                                GraphicsInfo.BitBlt(hDC, i, n, 48, 48, gra.hFAniS, ((k Mod 2) * 96) + ((FAniCount Mod 2) * 48), (k \ 2) * 48 + 60, &HEE0086)
+                                GraphicsInfo.BitBlt(hDC, i, n, 48, 48, gra.hFAniS, ((k Mod 2) * 96) + ((FAniCount Mod 2) * 48), (k \ 2) * 48 + 60, SRCPAINT)
 							End If
 						End If
 					Next p
@@ -918,10 +918,10 @@ Public Class clsfrmMain
 			End If
 			If lblTarget.Visible Then
 				If i = Chs Then
-					lblTarget.BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
+					lblTarget.BackColor = System.Drawing.ColorTranslator.FromWin32(ChosenColor)
 					lblTarget.ForeColor = System.Drawing.Color.FromArgb(&HFF, &HFF, &HFF)
 				Else
-					lblTarget.BackColor = System.Drawing.ColorTranslator.FromWin32(&HC0FFFF)
+					lblTarget.BackColor = System.Drawing.ColorTranslator.FromWin32(NotChosenColor)
 					lblTarget.ForeColor = System.Drawing.Color.FromArgb(&H0, &H0, &H0)
 				End If
 			End If

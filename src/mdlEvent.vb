@@ -432,15 +432,15 @@ EndSelect:
     Public Sub ShowMap(ByVal hdc As IntPtr, ByVal xnum As Integer, ByVal ynum As Integer, ByVal mode As Integer)
         Dim i As Integer, j As Integer
         Dim x As Integer, y As Integer, h As Integer
-        Dim darkcolor As Integer
+        Dim chipRop As Integer
 
         ' On dark maps the area first gets DARK_COLOR and the tiles are ANDed onto it (SRCAND), so
         ' they come out tinted. Other maps copy tiles with SRCCOPY.
         If mapdark = True Then
-            darkcolor = &H8800C6
+            chipRop = SRCAND
             gra.APILine(hdc, DARK_COLOR, 0, 0, frmMain.picMain.Width, frmMain.picMain.Height)
         Else
-            darkcolor = &HCC0020
+            chipRop = SRCCOPY
         End If
         For j = 0 To 8
             y = j + ynum - 4
@@ -448,9 +448,9 @@ EndSelect:
                 x = i + xnum - 4
                 If Map.IsIn(x, y) = True Then
                     ' The tile sheet is 16 chips wide: Ref 35 is column 3, row 2, source (96, 64).
-                    GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hMapchipS, (Map.Chip(x, y).Ref Mod 16) * 32, (Map.Chip(x, y).Ref \ 16) * 32, darkcolor)
+                    GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hMapchipS, (Map.Chip(x, y).Ref Mod 16) * 32, (Map.Chip(x, y).Ref \ 16) * 32, chipRop)
                 Else
-                    GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hMapchipS, (Map.ChipBase.Ref Mod 16) * 32, (Map.ChipBase.Ref \ 16) * 32, darkcolor)
+                    GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hMapchipS, (Map.ChipBase.Ref Mod 16) * 32, (Map.ChipBase.Ref \ 16) * 32, chipRop)
                 End If
                 'プレイヤーを表示
                 For h = 0 To Map.GetPeopleLen() - 1
@@ -458,8 +458,8 @@ EndSelect:
                         ' Sprites are drawn as mask then image (SRCAND, then SRCPAINT) so their
                         ' background stays transparent. The image lies 8 columns (256 px) right of
                         ' its mask, and the people sheet has 8 sprites per row.
-                        GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hPBaseS, (Map.GetPeople(h).Ref Mod 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32, 8913094)
-                        GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hPBaseS, (Map.GetPeople(h).Ref Mod 8 + 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32, 15597702)
+                        GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hPBaseS, (Map.GetPeople(h).Ref Mod 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32, SRCAND)
+                        GraphicsInfo.BitBlt(hdc, i * 32, j * 32, 32, 32, gra.hPBaseS, (Map.GetPeople(h).Ref Mod 8 + 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32, SRCPAINT)
                     End If
                 Next h
             Next i
@@ -473,11 +473,11 @@ EndSelect:
         If h = 1 Then
             ' The player always sits in the centre cell at (128, 128); each direction owns 64 px
             ' of the sheet.
-            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64, 0, 8913094)
-            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 256, 0, 15597702)
+            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64, 0, SRCAND)
+            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 256, 0, SRCPAINT)
         ElseIf h = 2 Then
-            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 32, 0, 8913094)
-            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 288, 0, 15597702)
+            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 32, 0, SRCAND)
+            GraphicsInfo.BitBlt(hdc, 128, 128, 32, 32, gra.hPBaseS, PPlace.Drc * 64 + 288, 0, SRCPAINT)
         End If
     End Sub
     Public Sub ShowMap(ByVal xnum As Integer, ByVal ynum As Integer, ByVal mode As Integer)
@@ -508,15 +508,15 @@ EndSelect:
             For i = 0 To 8
                 x = i + xnum - 4
                 If Map.IsIn(x, y) = True Then
-                    gra.StretchBitBlt(hdc, gra.hMapchipS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.Chip(x, y).Ref Mod 16) * 32, (Map.Chip(x, y).Ref \ 16) * 32), &HCC0020)
+                    gra.StretchBitBlt(hdc, gra.hMapchipS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.Chip(x, y).Ref Mod 16) * 32, (Map.Chip(x, y).Ref \ 16) * 32), SRCCOPY)
                 Else
-                    gra.StretchBitBlt(hdc, gra.hMapchipS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.ChipBase.Ref Mod 16) * 32, (Map.ChipBase.Ref \ 16) * 32), &HCC0020)
+                    gra.StretchBitBlt(hdc, gra.hMapchipS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.ChipBase.Ref Mod 16) * 32, (Map.ChipBase.Ref \ 16) * 32), SRCCOPY)
                 End If
                 'プレイヤーを表示
                 For h = 0 To Map.GetPeopleLen() - 1
                     If x = Map.GetPeople(h).Location.X And y = Map.GetPeople(h).Location.Y Then
-                        gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.GetPeople(h).Ref Mod 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32), 8913094)
-                        gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.GetPeople(h).Ref Mod 8 + 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32), 15597702)
+                        gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.GetPeople(h).Ref Mod 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32), SRCAND)
+                        gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(i * 32, j * 32, 32, 32), New Point((Map.GetPeople(h).Ref Mod 8 + 8) * 32, (Map.GetPeople(h).Ref \ 8) * 32), SRCPAINT)
                     End If
                 Next h
             Next i
@@ -526,11 +526,11 @@ EndSelect:
             h = 0
         End If
         If h = 1 Then
-            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64, 0), 8913094)
-            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 256, 0), 15597702)
+            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64, 0), SRCAND)
+            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 256, 0), SRCPAINT)
         ElseIf h = 2 Then
-            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 32, 0), 8913094)
-            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 288, 0), 15597702)
+            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 32, 0), SRCAND)
+            gra.StretchBitBlt(hdc, gra.hPBaseS, nDD, nDS, New Rectangle(128, 128, 32, 32), New Point(PPlace.Drc * 64 + 288, 0), SRCPAINT)
         End If
     End Sub
 
@@ -762,10 +762,10 @@ RemovePeople:
         frmMain.lblMenuS(1).Text = Str2
         frmMain.lblMenuS(2).Text = Str3
         frmMain.lblMenuS(3).Text = Str4
-        frmMain.lblMenuS(0).BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
+        frmMain.lblMenuS(0).BackColor = System.Drawing.ColorTranslator.FromWin32(ChosenColor)
         frmMain.lblMenuS(0).ForeColor = System.Drawing.Color.FromArgb(255, 255, 255)
         For i = 1 To 3
-            frmMain.lblMenuS(i).BackColor = System.Drawing.ColorTranslator.FromWin32(&HC0FFFF)
+            frmMain.lblMenuS(i).BackColor = System.Drawing.ColorTranslator.FromWin32(NotChosenColor)
             frmMain.lblMenuS(i).ForeColor = System.Drawing.Color.FromArgb(0, 0, 0)
             If frmMain.lblMenuS(i).Text = "" Then
                 frmMain.lblMenuS(i).Visible = False
@@ -1138,10 +1138,10 @@ RemovePeople:
                         LabelP.Visible = True
                         ' Only the deepest level shows its chosen row highlighted.
                         If i = MChosen(j) And j = MnuNum - 1 Then
-                            LabelP.BackColor = System.Drawing.ColorTranslator.FromWin32(&H80)
+                            LabelP.BackColor = System.Drawing.ColorTranslator.FromWin32(ChosenColor)
                             LabelP.ForeColor = System.Drawing.Color.FromArgb(255, 255, 255)
                         Else
-                            LabelP.BackColor = System.Drawing.ColorTranslator.FromWin32(&HC0FFFF)
+                            LabelP.BackColor = System.Drawing.ColorTranslator.FromWin32(NotChosenColor)
                             LabelP.ForeColor = System.Drawing.Color.FromArgb(0, 0, 0)
                         End If
                     Else

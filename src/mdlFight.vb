@@ -146,7 +146,7 @@ Module mdlFight
         '「キャンセル」を選んだとき
         If EveLoop Then
             If EStart() Then
-                frmMain.lblMenu(MChosen(0)).BackColor = ColorTranslator.FromWin32(128)
+                frmMain.lblMenu(MChosen(0)).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblMenu(MChosen(0)).ForeColor = Color.FromArgb(255, 255, 255)
                 FraMode = True
             End If
@@ -273,7 +273,7 @@ Module mdlFight
 
         If ELoop2 = False Then
             If EStart() Then
-                frmMain.lblMenu(MChosen(0)).BackColor = ColorTranslator.FromWin32(128)
+                frmMain.lblMenu(MChosen(0)).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblMenu(MChosen(0)).ForeColor = Color.FromArgb(255, 255, 255)
                 FraMode = True
             End If
@@ -1016,7 +1016,7 @@ Module mdlFight
                 ' wide of 32 px squares, so Ref 37 is at (160, 64).
                 hDC = grp.GetHdc()
                 '背景貼付
-                gra.StretchStretchBlt(hDC, gra.hMapchipS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(0, (FSize - [ShadowS]) / 2, FSize, [ShadowS]), New Rectangle((Map.Chip(PPlace.X, PPlace.Y).Ref Mod 16) * 32, (Map.Chip(PPlace.X, PPlace.Y).Ref \ 16) * 32, 32, 32), &HCC0020)
+                gra.StretchStretchBlt(hDC, gra.hMapchipS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(0, (FSize - [ShadowS]) / 2, FSize, [ShadowS]), New Rectangle((Map.Chip(PPlace.X, PPlace.Y).Ref Mod 16) * 32, (Map.Chip(PPlace.X, PPlace.Y).Ref \ 16) * 32, 32, 32), SRCCOPY)
             Finally
                 grp.ReleaseHdc(hDC)
                 If Not grp Is Nothing Then grp.Dispose()
@@ -1090,20 +1090,20 @@ Module mdlFight
                 grp = Graphics.FromImage(frmMain.picMain.Image)
                 shd.PaintShadow(grp, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - FShad.Left, PlaceP.Y - FShad.Top, FShad.Left * 2, FShad.Top * 2))
                 hDC = grp.GetHdc()
-                gra.StretchBitBlt(hDC, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, 48, 48), New Point(SrcX, (CharaRef \ 2) * 48), &H8800C6)
-                gra.StretchBitBlt(hDC, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, 48, 48), New Point(SrcX + 192, (CharaRef \ 2) * 48), &HEE0086)
+                gra.StretchBitBlt(hDC, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, 48, 48), New Point(SrcX, (CharaRef \ 2) * 48), SRCAND)
+                gra.StretchBitBlt(hDC, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, 48, 48), New Point(SrcX + 192, (CharaRef \ 2) * 48), SRCPAINT)
                 '状態異常の表示
                 If FChara(IndexC).Poison Then
-                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 60), &HEE0086)
+                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 60), SRCPAINT)
                 End If
                 If FChara(IndexC).Paralysis Then
-                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 108), &HEE0086)
+                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 108), SRCPAINT)
                 End If
                 If FChara(IndexC).Confusion Then
-                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 156), &HEE0086)
+                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 156), SRCPAINT)
                 End If
                 If FChara(IndexC).Sleep Then
-                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 204), &HEE0086)
+                    gra.StretchBitBlt(hDC, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 204), SRCPAINT)
                 End If
             Finally
                 grp.ReleaseHdc(hDC)
@@ -1123,23 +1123,23 @@ Module mdlFight
                 If FAni = EFANI.DYING_ENEMY And FightIndex - 1 = IndexC Then
                     '倒れていく敵
                     Y = Y + ESize / 5 * (5 - FAniCount)
-                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, PlaceP.Y - Y), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24 + 192, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), &HEE0086)
+                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, PlaceP.Y - Y), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24 + 192, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), SRCPAINT)
                 Else
-                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, ESize), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), &H8800C6)
-                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, ESize), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24 + 192, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), &HEE0086)
+                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, ESize), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), SRCAND)
+                    gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, ESize), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24 + 192, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), SRCPAINT)
                 End If
                 '状態異常の表示
                 If FEnemy(IndexC).Poison Then
-                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 60), &HEE0086)
+                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 60), SRCPAINT)
                 End If
                 If FEnemy(IndexC).Paralysis Then
-                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 108), &HEE0086)
+                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 108), SRCPAINT)
                 End If
                 If FEnemy(IndexC).Confusion Then
-                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 156), &HEE0086)
+                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 156), SRCPAINT)
                 End If
                 If FEnemy(IndexC).Sleep Then
-                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 204), &HEE0086)
+                    gra.StretchBitBlt(hDCE, gra.hFAniS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(PlaceP.X - 9, Y - 48, 18, 48), New Point(192, 204), SRCPAINT)
                 End If
             Finally
                 grpE.ReleaseHdc(hDCE)

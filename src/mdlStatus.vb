@@ -96,7 +96,7 @@ Partial Module mdlStatus
             If I = 0 Then
                 ' FromWin32 reads &H80 as a BGR value, giving a dark red highlight for the first
                 ' row. The other rows keep black text on a transparent back.
-                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(&H80)
+                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblStatus(I).ForeColor = Color.FromArgb(255, 255, 255)
             End If
             frmMain.lblStatus(I).Visible = True
@@ -139,7 +139,7 @@ Partial Module mdlStatus
                 frmMain.lblStatus(I).Text = Item(Heroes.Hero(IndexP).GetEquipItem(I) - 1).Name
             End If
             If I = 0 Then
-                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(&H80)
+                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblStatus(I).ForeColor = Color.FromArgb(255, 255, 255)
             End If
             frmMain.lblStatus(I).SetBounds(72, 16 + 16 * I, 128, 16)
@@ -239,7 +239,7 @@ Partial Module mdlStatus
                 frmMain.lblStatus(I).SetBounds(8, 16 + 16 * I, 144, 16)
 
                 If I = 0 Then
-                    frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(&H80)
+                    frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(ChosenColor)
                     frmMain.lblStatus(I).ForeColor = Color.FromArgb(255, 255, 255)
                 End If
                 frmMain.lblStatus(I).Visible = True
@@ -302,7 +302,7 @@ Partial Module mdlStatus
                 frmMain.lblStatus(I).SetBounds(8, 16 + 16 * I, 144, 16)
 
                 If I = 0 Then
-                    frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(&H80)
+                    frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(ChosenColor)
                     frmMain.lblStatus(I).ForeColor = Color.FromArgb(255, 255, 255)
                 End If
                 frmMain.lblStatus(I).Visible = True
@@ -349,7 +349,7 @@ Partial Module mdlStatus
         frmMain.lblStatus(4).Text = "音楽"
         frmMain.lblStatus(5).Text = "速さ"
 
-        frmMain.lblStatus(0).BackColor = ColorTranslator.FromWin32(&H80)
+        frmMain.lblStatus(0).BackColor = ColorTranslator.FromWin32(ChosenColor)
         frmMain.lblStatus(0).ForeColor = Color.FromArgb(255, 255, 255)
 
         For I = 0 To StaCount - 1
@@ -513,7 +513,7 @@ Partial Module mdlStatus
             frmMain.lblStatus(I).SetBounds(8, 16 + 16 * I, 144, 16)
 
             If I = 0 Then
-                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(&H80)
+                frmMain.lblStatus(I).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblStatus(I).ForeColor = Color.FromArgb(255, 255, 255)
             End If
             frmMain.lblStatus(I).Visible = True
