@@ -64,10 +64,10 @@ Public Class GraphicsInfo
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
         ' A resource is named by the assembly name plus the file name; if the name does not match,
         ' the stream is Nothing and the Bitmap constructor throws.
-        bmpMapchip = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + ".mapchip.bmp"))
-        bmpPBase = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + ".pbase.bmp"))
-        bmpEnemy = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + ".enemy.bmp"))
-        bmpFAni = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + ".ani.bmp"))
+        bmpMapchip = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + "." + FILE_MAPCHIP))
+        bmpPBase = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + "." + FILE_PBASE))
+        bmpEnemy = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + "." + FILE_ENEMY))
+        bmpFAni = New System.Drawing.Bitmap(asm.GetManifestResourceStream(asm.GetName().Name + "." + FILE_FANI))
 
         'Handle of BitmapOnMemory
         hMapchip = bmpMapchip.GetHbitmap()

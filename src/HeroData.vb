@@ -297,13 +297,13 @@ Public Class HeroData
 
         Select Case ref
             Case 0
-                name = "セウディ"
+                name = Chara1
             Case 1
-                name = "カマラ"
+                name = Chara2
             Case 2
-                name = "タニーナ"
+                name = Chara3
             Case 3
-                name = "カリオ"
+                name = Chara4
             Case Else
 
         End Select

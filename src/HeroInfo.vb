@@ -105,7 +105,7 @@ Public Class HeroInfo
 
         For i As Integer = 0 To 1
             ' Relies on the EQUIPKIND order: 4 and 5 are ORNAMENT1 and ORNAMENT2.
-            Dim e As Integer = GetEquipItem(4 + i)
+            Dim e As Integer = GetEquipItem(EQUIPKIND.ORNAMENT1 + i)
             If e > 0 Then Call herodat.AddHeroStatusByOrnament(Me, e - 1)
         Next
 

@@ -93,9 +93,9 @@ Public Class clsfrmMain
 							If e.KeyCode = Keys.Left Then
 								' Lists page in steps of 14 rows; PageNum is the offset added to
 								' ChosenSta to index the full list.
-								If PageNum >= 14 Then PageNum = PageNum - 14
+								If PageNum >= SHOP_ITEM_NUM_MAX Then PageNum = PageNum - SHOP_ITEM_NUM_MAX
 							Else
-								If PageNum < MaxPage Then PageNum = PageNum + 14
+								If PageNum < MaxPage Then PageNum = PageNum + SHOP_ITEM_NUM_MAX
 							End If
 							Select Case StaMode
 								Case 1
@@ -333,7 +333,7 @@ Public Class clsfrmMain
 		AddHandler tmrMain.Tick, AddressOf tmrMain_Timer
 		tmrMain.Start()
 
-		lblMain.Text = "ゲームを最初から始めるか途中から始めるか選んで下さい。"
+		lblMain.Text = StartMsg
 		SetWaveBool(True)
 		SetMidiBool(True)
 		SpeedNum = 1
@@ -614,7 +614,7 @@ Public Class clsfrmMain
 					Try
 						gr = Graphics.FromImage(picMain.Image)
 						hDC = gr.GetHdc()
-						If FightChara(TurnIndex).GetAttackStyle = 1 Then
+						If FightChara(TurnIndex).GetAttackStyle = ATTACK_STYLE.SWORD Then
 							' Height 24*(3-FAniCount) grows the strike from 24 to 48 pixels over
 							' its two frames.
 							GraphicsInfo.BitBlt(hDC, i, n, 48, 24 * (2 - FAniCount + 1), gra.hFAniS, 0, 60, SRCPAINT)
@@ -705,21 +705,21 @@ Public Class clsfrmMain
 	Private Sub FAniSet()
 		Select Case FAni
 			Case EFANI.ZOOM_UP
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.UPPER_ANGLE
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.LOWER_ANGLE
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.MOVE_CHARA
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.NUMBER
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.ATTACK
 				FAniCount = 2
 			Case EFANI.ESCAPE
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.DYING_ENEMY
-				FAniCount = 5
+				FAniCount = FAniCNum
 			Case EFANI.WAIT
 				FAniCount = 10
 			Case EFANI.MAGIC

@@ -52,7 +52,7 @@ Partial Module mdlEvent
     '鍵
     Public Sub EveDoorKey(ByVal x As Byte, ByVal y As Byte, ByVal mdata As Byte, ByVal indexB As Integer)
         If SwitchB(indexB) = True Then
-            EveBreakMap(x, y, 128, "鍵が開いた。")
+            EveBreakMap(x, y, MapData.MDungeon, "鍵が開いた。")
         Else
             MsgSet("鍵が厳重にかかっている。")
         End If
@@ -747,7 +747,7 @@ RemovePeople:
         End If
         MChosen(j) = 0
         If MnuNum = 0 Then
-            ReDim MenuSData(13)
+            ReDim MenuSData(MENUS_LEN_MAX - 1)
         End If
         MnuNum = j + 1
         ShowMenu()
@@ -861,7 +861,7 @@ RemovePeople:
                             ' view goes back one page: PageNum 14 with 14 items left (0 to 13)
                             ' falls back to 0.
                             If PageNum > 0 And PageNum > Heroes.HItemLen - 1 Then
-                                PageNum = PageNum - 14
+                                PageNum = PageNum - SHOP_ITEM_NUM_MAX
                             End If
                         End If
                     Else

@@ -114,7 +114,7 @@ Module mdlFight
 
         Dim EveLoop As Boolean
         Select Case Item(Heroes.HItem(EveItem).Index).Kind
-            Case 5 'HP回復
+            Case ITEMKIND.RECOVER_HP 'HP回復
                 PChoose("誰を回復させますか？", ArrayCharaD)
                 If GetPChosen() < Heroes.HeroLen Then
                     'アイテムを使う
@@ -122,7 +122,7 @@ Module mdlFight
                 Else
                     EveLoop = True
                 End If
-            Case 6 'MP回復
+            Case ITEMKIND.RECOVER_SP 'MP回復
                 PChoose("誰を回復させますか？", ArrayCharaD)
                 If GetPChosen() < Heroes.HeroLen Then
                     'アイテムを使う
@@ -1122,7 +1122,7 @@ Module mdlFight
                 hDCE = grpE.GetHdc()
                 If FAni = EFANI.DYING_ENEMY And FightIndex - 1 = IndexC Then
                     '倒れていく敵
-                    Y = Y + ESize / 5 * (5 - FAniCount)
+                    Y = Y + ESize / FAniCNum * (FAniCNum - FAniCount)
                     gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, PlaceP.Y - Y), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24 + 192, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), SRCPAINT)
                 Else
                     gra.StretchStretchBlt(hDCE, gra.hEnemyS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(X, Y, ESize, ESize), New Rectangle((FEnemy(IndexC).Ref Mod 8) * 24, (FEnemy(IndexC).Ref \ 8) * 24 + 96, 24, 24), SRCAND)
@@ -1280,13 +1280,13 @@ Module mdlFight
             FAni = num
             ' Index 0 is the new view rectangle and index 1 is one fifth of the change from the
             ' old one. Zooming from 288 to 64 gives a width step of -45 (-44.8 rounded).
-            FAniX(1) = (X - FAniX(0)) / 5
+            FAniX(1) = (X - FAniX(0)) / FAniCNum
             FAniX(0) = X
-            FAniY(1) = (Y - FAniY(0)) / 5
+            FAniY(1) = (Y - FAniY(0)) / FAniCNum
             FAniY(0) = Y
-            FAniW(1) = (W - FAniW(0)) / 5
+            FAniW(1) = (W - FAniW(0)) / FAniCNum
             FAniW(0) = W
-            FAniH(1) = (H - FAniH(0)) / 5
+            FAniH(1) = (H - FAniH(0)) / FAniCNum
             FAniH(0) = H
             EveNum = 1
             EveWait = EveCount + 1
@@ -1344,9 +1344,9 @@ Module mdlFight
                         Y = PlaceP.Y + MoveY
                         ' Index 1 holds one fifth of the distance from the current place, and
                         ' index 0 holds the destination.
-                        FAniX(1) = (X - FPlace(Index).Left) / 5
+                        FAniX(1) = (X - FPlace(Index).Left) / FAniCNum
                         FAniX(0) = X
-                        FAniY(1) = (Y - FPlace(Index).Top) / 5
+                        FAniY(1) = (Y - FPlace(Index).Top) / FAniCNum
                         FAniY(0) = Y
                         FAni = EFANI.MOVE_CHARA
                         EveWait = EveCount + 1
@@ -1359,18 +1359,18 @@ Module mdlFight
                     frmMain.lblMain.Text = CName & "は" & Item(FightChara(Index).Action.Index).Name & "を使った!!"
                     FAniX(1) = 0
                     FAniX(0) = FPlace(Index).Left
-                    FAniY(1) = -Int(16 / 5)
+                    FAniY(1) = -Int(16 / FAniCNum)
                     FAniY(0) = FPlace(Index).Top - 16
                     FAni = EFANI.MOVE_CHARA
                     EveWait = EveCount + 1
                 Case FightInfo.FIGHT_ACT.UseMagic
                     If Index < Heroes.HeroLen Then
                         frmMain.lblMain.Text = CName & "は" & Magic(FightChara(Index).Action.Index).Name & "を唱えた!!"
-                        FAniY(1) = -Int(16 / 5)
+                        FAniY(1) = -Int(16 / FAniCNum)
                         FAniY(0) = FPlace(Index).Top - 16
                     Else
                         frmMain.lblMain.Text = CName & "は" & Magic(FightChara(Index).Action.Index).Name & "を唱えた!!"
-                        FAniY(1) = Int(16 / 5)
+                        FAniY(1) = Int(16 / FAniCNum)
                         FAniY(0) = FPlace(Index).Top + 16
                     End If
                     FAniX(1) = 0
@@ -1413,13 +1413,13 @@ Module mdlFight
                 Case FightInfo.FIGHT_ACT.UseItem
                     Critical = False
                     Select Case Item(FightChara(Index).Action.Index).Kind
-                        Case 5 'HP回復
+                        Case ITEMKIND.RECOVER_HP 'HP回復
                             FightChara(ObjI).Damage.Value = Item(FightChara(Index).Action.Index).Num
                             ' Recovery is stored as negative damage. CheckDamage subtracts the
                             ' value, so a negative value raises HP or MP.
                             FightChara(ObjI).Damage.Value = -FightChara(ObjI).Damage.Value
                             DmgKind = FightInfo.STATUSKIND.HP
-                        Case 6 'MP回復
+                        Case ITEMKIND.RECOVER_SP 'MP回復
                             FightChara(ObjI).Damage.Value = Item(FightChara(Index).Action.Index).Num
                             FightChara(ObjI).Damage.Value = -FightChara(ObjI).Damage.Value
                             DmgKind = FightInfo.STATUSKIND.MP
@@ -1526,9 +1526,9 @@ Module mdlFight
                                     If Not FightChara(i).Death Then
                                         FightChara(i).Damage.Value = Magic(FightChara(Index).Action.Index).Num
                                         ' This assumes SDN_STR to SDN_MDEF follow each other in
-                                        ' the same order as the status kinds from 2 upward. The
-                                        ' SUP_ spells below use the same mapping with offset 15.
-                                        DmgKind = 2 + MKind - 10
+                                        ' the same order as the status kinds from TSTR upward. The
+                                        ' SUP_ spells below use the same mapping from SUP_STR.
+                                        DmgKind = FightInfo.STATUSKIND.TSTR + MKind - EMAGICKIND.SDN_STR
                                     End If
                                 End If
                             Next i
@@ -1537,7 +1537,7 @@ Module mdlFight
                                 If FightChara(Index).Action.Obj = i Or MMode = 1 Then
                                     If Not FightChara(i).Death Then
                                         FightChara(i).Damage.Value = -Magic(FightChara(Index).Action.Index).Num
-                                        DmgKind = 2 + MKind - 15
+                                        DmgKind = FightInfo.STATUSKIND.TSTR + MKind - EMAGICKIND.SUP_STR
                                     End If
                                 End If
                             Next i
@@ -1586,7 +1586,7 @@ Module mdlFight
                     Critical = False
                     ' Critical is rolled here, one time in 20, because FDamage reads it later in
                     ' the same action.
-                    If Int(Rnd() * 20) = 0 Then Critical = True
+                    If Int(Rnd() * PARAM_CRITICAL) = 0 Then Critical = True
                 Case FightInfo.FIGHT_ACT.UseMagic
                     FAni = EFANI.MAGIC
             End Select
@@ -1721,9 +1721,9 @@ Module mdlFight
                 PlaceP = DefPlaceGet(Index)
                 X = PlaceP.X
                 Y = PlaceP.Y
-                FAniX(1) = (X - FPlace(Index).Left) / 5
+                FAniX(1) = (X - FPlace(Index).Left) / FAniCNum
                 FAniX(0) = X
-                FAniY(1) = (Y - FPlace(Index).Top) / 5
+                FAniY(1) = (Y - FPlace(Index).Top) / FAniCNum
                 FAniY(0) = Y
                 FAni = EFANI.MOVE_CHARA
                 EveWait = EveCount + 1

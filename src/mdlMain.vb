@@ -380,22 +380,22 @@ Module mdlMain
     Public FAniX(1), FAniY(1) As Integer
     Public MChosen(2) As Integer        '選択された魔法
     ''' <summary>
-    ''' 14 entries, matching MENUS_LEN_MAX.
+    ''' 14 entries, one per menu row.
     ''' </summary>
-    Public MenuSData(13) As Integer
+    Public MenuSData(MENUS_LEN_MAX - 1) As Integer
     ''' <summary>
     ''' Upper bound -1 makes an empty array that is not Nothing, so Length is 0 and loops over it
     ''' run zero times.
     ''' </summary>
     Public PChosen(-1) As Integer       'パーティの選択（全体メニュー用）
     ''' <summary>
-    ''' 64 entries, matching SWITCH_LEN_MAX; resize both together.
+    ''' 64 entries.
     ''' </summary>
-    Public Switch(63) As Byte           'イベントスイッチ
+    Public Switch(SWITCH_LEN_MAX - 1) As Byte           'イベントスイッチ
     ''' <summary>
-    ''' 512 entries, matching SWITCHB_LEN_MAX; resize both together.
+    ''' 512 entries.
     ''' </summary>
-    Public SwitchB(511) As Boolean      'イベントスイッチB
+    Public SwitchB(SWITCHB_LEN_MAX - 1) As Boolean      'イベントスイッチB
 
 #End Region
 #Region " bool, else "
