@@ -71,26 +71,23 @@ Public Class EnemyData
     End Function
 
     Public Function SetDefAbnormal(ByVal ene As FightInfo) As Integer
-        Dim rtn As Integer
         ' Only ref 28 changes state here, and it is left confused. Ref 28 also always casts spell
         ' 7 in GetRandomFightMagic.
         Select Case ene.Ref
             Case 28 'クロスボーン
                 ene.Confusion = True
         End Select
-        Return rtn
+        Return 0
     End Function
 
 
     Public Function GetAfterDamageHP(ByVal ene As EnemyInfo) As Integer
-        Dim life As Integer = 0
-        Return life
+        Return 0
     End Function
 
 
     Public Function GetAfterDamageMP(ByVal ene As EnemyInfo) As Integer
-        Dim life As Integer = 0
-        Return life
+        Return 0
     End Function
 
     ''' <summary>

@@ -322,11 +322,7 @@ Public Class FightInfo
     End Function
 
     Public Overrides Function GetAfterDamageMP() As Integer
-        Dim ret As Integer = 0
-
-        ret = RefInfo.GetAfterDamageMP
-
-        Return ret
+        Return RefInfo.GetAfterDamageMP
     End Function
 
     Public Overrides Function GetAttackStyle() As Integer

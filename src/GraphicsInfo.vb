@@ -109,13 +109,12 @@ Public Class GraphicsInfo
 
     '諸々版
     Public Sub StretchBitBlt(ByVal hdcDest As IntPtr, ByVal hdcSrc As IntPtr, ByRef nDD As System.Drawing.Rectangle, ByRef nDS As System.Drawing.Rectangle, ByRef nSD As System.Drawing.Rectangle, ByRef nSS As Point, ByVal dwRop As Integer)
-        StretchBlt(hdcDest, CInt((((nSD.X - nDS.X) * nDD.Width) / nDS.Width) + nDD.X), CInt((((nSD.Y - nDS.Y) * nDD.Height) / nDS.Height) + nDD.Y), CInt(nSD.Width * nDD.Width / nDS.Width), CInt(nSD.Height * nDD.Height / nDS.Height), hdcSrc, CInt(nSS.X), CInt(nSS.Y), CInt(nSD.Width), CInt(nSD.Height), dwRop)
+        StretchBlt(hdcDest, CInt((((nSD.X - nDS.X) * nDD.Width) / nDS.Width) + nDD.X), CInt((((nSD.Y - nDS.Y) * nDD.Height) / nDS.Height) + nDD.Y), CInt(nSD.Width * nDD.Width / nDS.Width), CInt(nSD.Height * nDD.Height / nDS.Height), hdcSrc, nSS.X, nSS.Y, nSD.Width, nSD.Height, dwRop)
     End Sub
 
     'ログエリアの線を一旦消去
     Public Sub APILine(ByRef hdc As IntPtr, ByVal cl As Integer, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer)
         Dim hBrush, hPen, hOldBrush, hOldPen As IntPtr
-        Dim r As Integer
 
         hBrush = CreateSolidBrush(cl)
         hOldBrush = SelectObject(hdc, hBrush)
@@ -129,8 +128,8 @@ Public Class GraphicsInfo
         ' selected into a DC should not be deleted.
         SelectObject(hdc, hOldPen)
         SelectObject(hdc, hOldBrush)
-        r = DeleteObject(hPen)
-        r = DeleteObject(hBrush)
+        DeleteObject(hPen)
+        DeleteObject(hBrush)
     End Sub
 
 
@@ -147,12 +146,11 @@ Public Class GraphicsInfo
         rct.Bottom = y2
         hrgn = CreateEllipticRgnIndirect(rct)
         hbrs = CreateSolidBrush(color)
-        Dim r As Integer
         ' The region and brush are created here and deleted right after the fill; the ellipse has
         ' no outline.
-        r = FillRgn(hdc, hrgn, hbrs)
-        r = DeleteObject(hrgn)
-        r = DeleteObject(hbrs)
+        FillRgn(hdc, hrgn, hbrs)
+        DeleteObject(hrgn)
+        DeleteObject(hbrs)
     End Sub
 
     '.NET版

@@ -21,7 +21,7 @@ Module mdlDLoad
     Public Sub DataPut(ByVal Num As Byte, ByVal fs As System.IO.FileStream)
         FRNum = (FRNum * 3) Mod 256
         Num = (Num + FRNum) Mod 256
-        fs.WriteByte(CType(Num, Byte))
+        fs.WriteByte(Num)
     End Sub
 
     Public Sub DataSave(ByVal Num As Integer)
@@ -50,7 +50,7 @@ Module mdlDLoad
             fs.WriteByte(CType(FRNum, Byte))
 
             For j = 0 To UBound(Switch)
-                DataPut(CType(Switch(j), Byte), fs)
+                DataPut(Switch(j), fs)
             Next j
 
             ' Packs eight flags per byte, with flag j in bit 0. SwitchB's length must be a
@@ -251,16 +251,16 @@ Module mdlDLoad
                 Enemy(i).Str = Enemy(i).Str + DataGet(fs)
                 Enemy(i).Def = CInt(DataGet(fs)) * 256
                 Enemy(i).Def = Enemy(i).Def + DataGet(fs)
-                Enemy(i).Fast = CType(DataGet(fs), Byte)
+                Enemy(i).Fast = DataGet(fs)
                 Enemy(i).MStr = CInt(DataGet(fs)) * 256
                 Enemy(i).MStr = Enemy(i).MStr + DataGet(fs)
                 Enemy(i).MDef = CInt(DataGet(fs)) * 256
                 Enemy(i).MDef = Enemy(i).MDef + DataGet(fs)
-                g = CType(DataGet(fs), Byte)
+                g = DataGet(fs)
                 ' The high nibble is fire and the low nibble is water, each 0 to 15.
                 Enemy(i).DFire = CType(g \ 16, Byte)
                 Enemy(i).DWater = CType(g Mod 16, Byte)
-                g = CType(DataGet(fs), Byte)
+                g = DataGet(fs)
                 Enemy(i).DThunder = CType(g \ 16, Byte)
                 Enemy(i).DWind = CType(g Mod 16, Byte)
                 Enemy(i).GetExp = CInt(DataGet(fs)) * 256
@@ -373,10 +373,10 @@ Module mdlDLoad
                 ' The low 6 bits are the kind and the top 2 bits are the high part of Num, so Num
                 ' ranges up to 1023.
                 Item(i).Kind = CType(g Mod 64, Byte)
-                Item(i).Num = CType(g \ 64, Integer) * 256
-                Item(i).Num = CInt(Item(i).Num + DataGet(fs))
+                Item(i).Num = (g \ 64) * 256
+                Item(i).Num = Item(i).Num + DataGet(fs)
                 Item(i).Price = CInt(DataGet(fs)) * 256
-                Item(i).Price = CInt(Item(i).Price + DataGet(fs))
+                Item(i).Price = Item(i).Price + DataGet(fs)
                 TMPS = ""
                 For j = 1 To 12
                     Dim b As Long
@@ -421,12 +421,12 @@ Module mdlDLoad
 
                 Magic(i).Num = CInt(DataGet(fs)) * 256
                 Magic(i).Num = Magic(i).Num + DataGet(fs)
-                g = CType(DataGet(fs), Byte)
+                g = DataGet(fs)
                 ' The low 6 bits are the kind and the top 2 bits the mode.
                 Magic(i).Kind = CType(g Mod 64, EMAGICKIND)
 
                 Magic(i).Mode = CType(g \ 64, Byte)
-                Magic(i).UseMP = CType(DataGet(fs), Byte)
+                Magic(i).UseMP = DataGet(fs)
 
 
             Next i

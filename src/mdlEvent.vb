@@ -274,7 +274,6 @@ Partial Module mdlEvent
     Public Sub ItemEvent(ByVal IndexI As Integer)
         Dim i As Integer
         Static index As Integer
-        Dim canceltrue As Boolean = True
         Dim canceltrue2 As Boolean
         Dim strC(Heroes.HeroLen) As String
         For i = 0 To Heroes.HeroLen - 1
@@ -332,9 +331,9 @@ Partial Module mdlEvent
         If canceltrue2 Then
             canceltrue2 = False
         End If
-        ' canceltrue is always True, so this tests EveAgain. If it is still set here, no step in
-        ' this run reached the stored resume point, and the pending wait is dropped.
-        If EveAgain = canceltrue Then
+        ' If EveAgain is still set here, no step in this run reached the stored resume point, and
+        ' the pending wait is dropped.
+        If EveAgain = True Then
             EveAgain = False
             EveWait = 0
         End If
@@ -345,7 +344,6 @@ Partial Module mdlEvent
     End Sub
     Public Sub MagicEvent(ByVal indexP As Integer, ByVal indexM As Integer)
         Dim i As Integer
-        Dim canceltrue As Boolean = True
         Dim canceltrue2 As Boolean
         Dim strC(Heroes.HeroLen) As String
         For i = 0 To Heroes.HeroLen - 1
@@ -417,7 +415,7 @@ EndSelect:
         If canceltrue2 Then
             canceltrue2 = False
         End If
-        If EveAgain = canceltrue Then
+        If EveAgain = True Then
             EveAgain = False
             EveWait = 0
         End If

@@ -108,7 +108,6 @@ Module mdlFight
     ''' <param name="IndexI"></param>
     ''' <remarks></remarks>
     Public Sub FItemEvent(ByVal IndexI As Integer)
-        Dim ELoop As Boolean = True
         Dim ArrayCharaD As String() = ArrayChara(True)
         EveCount = 0
 
@@ -153,7 +152,7 @@ Module mdlFight
         End If
 
         '↓再実行時↓
-        If EveAgain = ELoop Then
+        If EveAgain = True Then
             '↓１回目の実行抑止↓
             EveAgain = False
             EveWait = 0
@@ -186,7 +185,6 @@ Module mdlFight
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub FMagicEvent(ByVal IndexP As Integer, ByVal IndexM As Integer)
-        Dim ELoop As Boolean = True
         Dim ArrayCharaD As String() = ArrayChara(True)
         Dim ArrayEnemyD As String() = ArrayEnemy(True)
         Dim ELoop2 As Boolean = True
@@ -280,7 +278,7 @@ Module mdlFight
         End If
 
         '↓再実行時↓
-        If EveAgain = ELoop Then
+        If EveAgain = True Then
             '↓１回目の実行抑止↓
             EveAgain = False
             EveWait = 0
@@ -324,8 +322,7 @@ Module mdlFight
                 FightChara(Index).Action.Act = FightInfo.FIGHT_ACT.UseMagic
             End If
         End If
-        MagicI = RndObj(2)
-        FightChara(Index).Action.Obj = MagicI
+        FightChara(Index).Action.Obj = RndObj(2)
     End Sub
 
     ''' <summary>
@@ -348,10 +345,8 @@ Module mdlFight
             End If
         End If
 
-        Dim ObjI As Integer
         If FEnemy(Index - Heroes.HeroLen).Confusion Then
-            ObjI = RndObj(2)
-            FightChara(Index).Action.Obj = ObjI
+            FightChara(Index).Action.Obj = RndObj(2)
         Else
             ' Support spells go to a living enemy and everything else to a living hero; a confused
             ' enemy picks from everyone.
@@ -2181,13 +2176,11 @@ Module mdlFight
             FallItem()
 
             'パーティーの経験値・お金を生存者に割り振る
-            Dim HIndex As HeroesInfo
             For i As Integer = 0 To Heroes.HeroLen - 1
                 ' Dead heroes get no experience but still pass through the same steps, so every
                 ' hero uses five.
                 If EStart() And Not FChara(i).Death Then
-                    HIndex = Heroes
-                    HIndex.Hero(i).Exp += GExp
+                    Heroes.Hero(i).Exp += GExp
                 End If
                 ' Level still holds the old value here and is only raised at the later step, so
                 ' this compares the old level with the level from experience.
