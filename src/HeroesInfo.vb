@@ -82,14 +82,14 @@ Skip:
     ''' either way it leaves the party.
     ''' </summary>
     Public Sub RemoveHero(ByVal index As Integer)
-        Dim flagExist As Boolean = True
+        Dim isNew As Boolean = True
         Dim i As Integer
         For i = 0 To HeroTempLen - 1
-            If HeroTemp(i).Ref = Hero(index).Ref Then flagExist = False
+            If HeroTemp(i).Ref = Hero(index).Ref Then isNew = False
             '移送先に２人以上送ると、全部取り戻す時に道が混乱する
             '何もなければ、ほとんどFor節は無いに等しいが...
         Next
-        If flagExist Then
+        If isNew Then
             ReDim Preserve HeroTemp(HeroTempLen)
             HeroTemp(HeroTempLen) = Hero(index)
             HeroTempLen = HeroTempLen + 1
@@ -101,13 +101,13 @@ Skip:
     ''' it, and is always dropped from HeroTemp.
     ''' </summary>
     Private Sub GetBackHero(ByVal indexT As Integer)
-        Dim flagExist As Boolean = True
+        Dim isNew As Boolean = True
         Dim i As Integer
         For i = 0 To HeroLen - 1
-            If Hero(i).Ref = HeroTemp(indexT).Ref Then flagExist = False
+            If Hero(i).Ref = HeroTemp(indexT).Ref Then isNew = False
             '一行目と同じ理由
         Next
-        If flagExist Then
+        If isNew Then
             ReDim Preserve Hero(HeroLen)
             Hero(HeroLen) = HeroTemp(indexT)
             HeroLen = HeroLen + 1
@@ -148,18 +148,18 @@ Skip:
     '持ち物に追加
     Public Sub AddItem(ByVal index As Integer)
         Dim i As Integer
-        Dim flagExist As Boolean = Nothing
+        Dim isNew As Boolean = Nothing
         If HItemLen > 0 Then
             For i = 0 To UBound(HItem)
                 If index = HItem(i).Index Then
                     HItem(i).Num = HItem(i).Num + 1
                     Exit For
                 Else
-                    If i = UBound(HItem) Then flagExist = True
+                    If i = UBound(HItem) Then isNew = True
                 End If
             Next
         End If
-        If HItemLen = 0 Or flagExist Then
+        If HItemLen = 0 Or isNew Then
             ReDim Preserve HItem(HItemLen)
             HItem(HItemLen).Index = index
             HItem(HItemLen).Num = 1

@@ -113,18 +113,15 @@ Public Class HeroesPanelInfo
     ''' Refreshes frame caption, level and HP/MP for one slot.
     ''' </summary>
     Public Sub ShowAll(ByVal index As Integer)
-        Call ShowName(index)
         Call ShowLV(index)
+        Call ShowName(index)
         Call ShowHPMP(index)
     End Sub
-    ''' <summary>
-    ''' Despite its name this writes the level, and ShowLV writes the name into the frame caption.
-    ''' </summary>
-    Public Sub ShowName(ByVal index As Integer)
+    Public Sub ShowLV(ByVal index As Integer)
         Me.lblLV(index).Text = CStr(hrs.Hero(index).Level)
     End Sub
 
-    Public Sub ShowLV(ByVal index As Integer)
+    Public Sub ShowName(ByVal index As Integer)
         Me.fraChara(index).Text = hrs.Hero(index).Name
     End Sub
 

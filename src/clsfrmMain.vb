@@ -446,14 +446,14 @@ Public Class clsfrmMain
 		End If
 	End Sub
 	'-------------------------------------------------------------------------------
-	Private Sub EquipSearch(ByVal IndexC As Integer, ByVal Mode As Boolean)
-		Dim Item1 As Integer
+	Private Sub EquipSearch(ByVal IndexC As Integer, ByVal IsRight As Boolean)
+		Dim SlotKind As Integer
 		Dim OK As Boolean
 		' Slot 5 takes items of kind 4, the same kind as slot 4.
-		If IndexC = 5 Then
-			Item1 = 4
+		If IndexC = HeroInfo.EQUIPKIND.ORNAMENT2 Then
+			SlotKind = ITEMKIND.ACCESSORY2
 		Else
-			Item1 = IndexC
+			SlotKind = IndexC
 		End If
 
 		Dim Index As Integer
@@ -467,7 +467,7 @@ Public Class clsfrmMain
 		Dim Step_ As Integer
 		' Right scans item indices downward from the current one (from the last item when empty),
 		' Left upward; only items the party holds qualify, and finding none unequips the slot.
-		If Mode Then
+		If IsRight Then
 			If Num = -1 Then Num = UBound(Item) + 1
 			Start = Num - 1
 			Stop_ = 0
@@ -479,7 +479,7 @@ Public Class clsfrmMain
 		End If
 		Dim i, k As Integer
 		For i = Start To Stop_ Step Step_
-			If Item(i).Kind = Item1 Then
+			If Item(i).Kind = SlotKind Then
 				k = Heroes.SearchItem(i)
 				If k >= 0 Then
 					' The old item goes back to the inventory before the new one is taken out.
@@ -648,9 +648,9 @@ Public Class clsfrmMain
 			Case EFANI.MAGIC
 				FPicLoad(New System.Drawing.Size(FPicHW, FPicHW), New System.Drawing.Rectangle(0, 0, FPicHW, FPicHW))
 				Dim Kind As EMAGICKIND
-				Dim i2 As Integer
+				Dim MMode As Integer
 				Kind = Magic(FightChara(TurnIndex).Action.Index).Kind
-				i2 = Magic(FightChara(TurnIndex).Action.Index).Mode
+				MMode = Magic(FightChara(TurnIndex).Action.Index).Mode
                 Select Case Kind
                     Case EMAGICKIND.ATK_FIRE
                         k = 2
@@ -680,7 +680,7 @@ Public Class clsfrmMain
 					For p = j To l
 						' Mode 1 hits every character on the target's side; otherwise only
 						' Action.Obj.
-						If FightChara(TurnIndex).Action.Obj = p Or i2 = 1 Then
+						If FightChara(TurnIndex).Action.Obj = p Or MMode = 1 Then
 							' And binds tighter than Or, so dead targets are skipped unless the
 							' spell is RECOVER aimed at a hero.
 							If Not FightChara(p).Death Or Kind = EMAGICKIND.RECOVER And p < Heroes.HeroLen Then
@@ -792,7 +792,7 @@ Public Class clsfrmMain
 					Case EMANI.DARK
 						gra.APILine(hDC, 0, 0, 0, picMain.Width, picMain.Height)
 					Case EMANI.RANDOMCOLOR
-						Const Color As Integer = 64
+						Const ColorStep As Integer = 64
 						Const LvA As Double = 1.4
 						Const LvB As Double = -0.2
 						Dim A As Point
@@ -804,7 +804,7 @@ Public Class clsfrmMain
 							' Each channel is 0, 64, 128 or 192; corners range from -0.2 to 1.2 of
 							' the view, so rectangles may run past its edges, and Min/Max order
 							' them into top-left and bottom-right.
-							Col = (Int(Rnd() * 4) * Color) + (Int(Rnd() * 4) * Color * 256) + (Int(Rnd() * 4) * Color * &H10000)
+							Col = (Int(Rnd() * 4) * ColorStep) + (Int(Rnd() * 4) * ColorStep * 256) + (Int(Rnd() * 4) * ColorStep * &H10000)
 							A = New System.Drawing.Point(Int(((Rnd() * LvA) + LvB) * picMain.Width), Int(((Rnd() * LvA) + LvB) * picMain.Height))
 							B = New System.Drawing.Point(Int(((Rnd() * LvA) + LvB) * picMain.Width), Int(((Rnd() * LvA) + LvB) * picMain.Height))
 							C = New System.Drawing.Point(Math.Min(A.X, B.X), Math.Min(A.Y, B.Y))
@@ -869,22 +869,22 @@ Public Class clsfrmMain
 		Dim Chs As Integer
 		Dim i As Integer
 		Dim lblTarget As System.Windows.Forms.Label
-		Dim Length As Integer
+		Dim LastI As Integer
 		If fraStatus.Visible Then
 			Chs = ChosenSta
-			Length = StaCount - 1
+			LastI = StaCount - 1
 		ElseIf MnuNum > 1 Then
             Chs = MChosen(1)
-            Length = lblMenuS.Length - 1
+            LastI = lblMenuS.Length - 1
 		Else
             Chs = MChosen(0)
-            Length = lblMenu.Length - 1
+            LastI = lblMenu.Length - 1
 		End If
 		If Drc Then
 			Chs = Chs + 1
 			' An invisible label marks the end of the list: moving down past the last visible row
 			' wraps to 0, and moving up from 0 lands on the row before the first invisible one.
-			If Chs > Length Then Chs = 0
+			If Chs > LastI Then Chs = 0
 			If fraStatus.Visible Then
 				If Not lblStatus(Chs).Visible Then Chs = 0
             ElseIf MnuNum > 1 Then
@@ -895,7 +895,7 @@ Public Class clsfrmMain
 		Else
 			Chs = Chs - 1
 			If Chs < 0 Then
-				For i = 0 To Length
+				For i = 0 To LastI
 					If fraStatus.Visible Then
 						lblTarget = lblStatus(i)
                     ElseIf fraMenuS.Visible Then
@@ -904,11 +904,11 @@ Public Class clsfrmMain
 						lblTarget = lblMenu(i)
 					End If
 					If Not lblTarget.Visible Then Chs = i - 1 : Exit For
-					If i = Length Then Chs = Length
+					If i = LastI Then Chs = LastI
 				Next i
 			End If
 		End If
-		For i = 0 To Length
+		For i = 0 To LastI
 			If fraStatus.Visible Then
 				lblTarget = lblStatus(i)
             ElseIf MnuNum > 1 Then
@@ -935,7 +935,7 @@ Public Class clsfrmMain
 		End If
 	End Sub
 	'-------------------------------------------------------------------------------
-	Private Sub OptionSearch(ByVal Bool As Boolean)
+	Private Sub OptionSearch(ByVal IsRight As Boolean)
 		Select Case ChosenSta
 			Case 0
 				' Sound and MIDI rows toggle whichever way is pressed.
@@ -945,7 +945,7 @@ Public Class clsfrmMain
 				SetMidiBool((Not MidiBool))
 				lblStatus(1).Text = OnOff(MidiBool)
 			Case 2
-				If Bool Then
+				If IsRight Then
 					' Speed cycles through 0, 1 and 2 in either direction.
 					SpeedNum = SpeedNum + 1 : If SpeedNum > 2 Then SpeedNum = 0
 				Else
@@ -958,16 +958,16 @@ Public Class clsfrmMain
 	'-------------------------------------------------------------------------------
 	Private Sub PlaceMove()
 		Dim X, Y As Integer
-		Dim Bool As Boolean
+		Dim CanMove As Boolean
 		X = PPlace.X + XMove(KeyNumB)
 		Y = PPlace.Y + YMove(KeyNumB)
 		If Map.IsIn(X, Y) Then
-			Bool = True
-			If Not Map.Chip(X, Y).Through Then Bool = False
+			CanMove = True
+			If Not Map.Chip(X, Y).Through Then CanMove = False
 			' Hill 0 and 1 tiles can be entered only from the same hill level or from a hill 2
 			' tile.
-			If (Map.Chip(X, Y).Hill = 0 Or Map.Chip(X, Y).Hill = 1) AndAlso (Map.Chip(X, Y).Hill <> Map.Chip(PPlace.X, PPlace.Y).Hill And Map.Chip(PPlace.X, PPlace.Y).Hill <> 2) Then Bool = False
-			If Bool Then
+			If (Map.Chip(X, Y).Hill = 0 Or Map.Chip(X, Y).Hill = 1) AndAlso (Map.Chip(X, Y).Hill <> Map.Chip(PPlace.X, PPlace.Y).Hill And Map.Chip(PPlace.X, PPlace.Y).Hill <> 2) Then CanMove = False
+			If CanMove Then
 				PPlace.X = X
 				PPlace.Y = Y
 			End If

@@ -18,7 +18,7 @@ Public Class mciInfo : Implements IDisposable
     ''' <summary>
     ''' The previous window procedure; every message is forwarded to it, and Dispose puts it back.
     ''' </summary>
-    Dim wnd_prc_tmp As Integer
+    Dim wnd_prc_prev As Integer
     ''' <summary>
     ''' Holds the delegate given to SetWindowLong so the garbage collector keeps it alive while
     ''' Windows can call it.
@@ -139,14 +139,14 @@ Public Class mciInfo : Implements IDisposable
         use_subclass = iuse_subclass
         If use_subclass = True Then
             wnd_prc_delegate = AddressOf WindowProc
-            wnd_prc_tmp = SetWindowLong(frm.Handle.ToInt32, GWL_WNDPROC, wnd_prc_delegate)
+            wnd_prc_prev = SetWindowLong(frm.Handle.ToInt32, GWL_WNDPROC, wnd_prc_delegate)
         End If
     End Sub
 
     Public Sub Dispose() Implements System.IDisposable.Dispose
         If use_subclass = True Then
             ' The previous procedure is restored before the devices are closed.
-            wnd_prc_tmp = SetWindowLong(frm.Handle.ToInt32, GWL_WNDPROC, wnd_prc_tmp)
+            wnd_prc_prev = SetWindowLong(frm.Handle.ToInt32, GWL_WNDPROC, wnd_prc_prev)
         End If
         For i As Integer = 0 To list_media.Length - 1
             mciSendStringShort("close " & list_media(i).aliasName)
@@ -192,7 +192,7 @@ Public Class mciInfo : Implements IDisposable
                 ' For MM_MCINOTIFY, lParam carries the ID of the device that finished.
                 CheckRepeat(lParam)
         End Select
-        Return CallWindowProc(wnd_prc_tmp, hWnd, uMsg, wParam, lParam)
+        Return CallWindowProc(wnd_prc_prev, hWnd, uMsg, wParam, lParam)
     End Function
 
     Public Delegate Function WindowProcDelegate(ByVal hWnd As Integer, ByVal uMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer

@@ -280,8 +280,8 @@ Module mdlDLoad
     Public Sub FileLoad(ByVal MNum As Byte)
         Dim f As String
         Dim i As Integer
-        Dim x As Integer, Y As Integer
-        Dim R As Integer, g As Integer
+        Dim w As Integer, h As Integer
+        Dim y As Integer, x As Integer
         Dim a As Byte
         Dim fs As System.IO.FileStream
 
@@ -300,26 +300,26 @@ Module mdlDLoad
             FRNum = (FRNum * 3) Mod 256
             ' Width and height are stored one less than their size, so a decoded 4 gives 5. They
             ' are decoded inline because DataGet cannot add the 1.
-            x = (a + 256 - FRNum + 1) Mod 256
+            w = (a + 256 - FRNum + 1) Mod 256
 
             a = CType(fs.ReadByte, Byte)
             FRNum = (FRNum * 3) Mod 256
-            Y = (a + 256 - FRNum + 1) Mod 256
+            h = (a + 256 - FRNum + 1) Mod 256
 
-            Map = New MapInfo(x, Y, DataGet(fs))
+            Map = New MapInfo(w, h, DataGet(fs))
 
-            For R = 0 To Y - 1
-                For g = 0 To x - 1
-                    Map.Chip(g, R).Ref = DataGet(fs)
+            For y = 0 To h - 1
+                For x = 0 To w - 1
+                    Map.Chip(x, y).Ref = DataGet(fs)
                     a = DataGet(fs)
                     If a Mod 2 = 1 Then
-                        Map.Chip(g, R).Through = True
+                        Map.Chip(x, y).Through = True
                     Else
-                        Map.Chip(g, R).Through = False
+                        Map.Chip(x, y).Through = False
                     End If
-                    Map.Chip(g, R).Hill = CType(a \ 2, Byte)
-                Next g
-            Next R
+                    Map.Chip(x, y).Hill = CType(a \ 2, Byte)
+                Next x
+            Next y
 
             Map.InitPeople(DataGet(fs))
 

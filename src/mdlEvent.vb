@@ -273,8 +273,8 @@ Partial Module mdlEvent
     End Sub
     Public Sub ItemEvent(ByVal IndexI As Integer)
         Dim i As Integer
-        Static index As Integer
-        Dim canceltrue2 As Boolean
+        Static numBeforeUse As Integer
+        Dim cancelled As Boolean
         Dim strC(Heroes.HeroLen) As String
         For i = 0 To Heroes.HeroLen - 1
             strC(i) = Heroes.Hero(i).Name
@@ -296,7 +296,7 @@ Partial Module mdlEvent
                     EveAddStatus(GetPChosen(), StatusInfo.STATUSKIND.HP, RndDmg(Item(Heroes.HItem(EveItem).Index).Num))
                     MsgSet(strC(GetPChosen()) & "のHPが回復した!!")
                 Else
-                    canceltrue2 = True
+                    cancelled = True
                 End If
             Case ITEMKIND.RECOVER_SP
                 PChoose("誰を回復させますか？", strC)
@@ -305,22 +305,22 @@ Partial Module mdlEvent
                     EveAddStatus(GetPChosen(), StatusInfo.STATUSKIND.MP, RndDmg(Item(Heroes.HItem(EveItem).Index).Num))
                     MsgSet(strC(GetPChosen()) & "のMPが回復した!!")
                 Else
-                    canceltrue2 = True
+                    cancelled = True
                 End If
             Case Else
                 MsgSet("このアイテムは移動中は使えません。")
-                canceltrue2 = True
+                cancelled = True
         End Select
-        If canceltrue2 = False Then
-            ' index is static so the stack size read before removal survives the reruns that
-            ' follow the next pause.
+        If cancelled = False Then
+            ' numBeforeUse is static so the stack size read before removal survives the reruns
+            ' that follow the next pause.
             If EStart() = True Then
-                index = Heroes.HItem(EveItem).Num
+                numBeforeUse = Heroes.HItem(EveItem).Num
             End If
             EveRemoveItem(EveItem)
             ' If the stack held more than one before this use, ask again and jump back to the step
             ' saved by EveRepeatSet(0).
-            If index > 1 Then
+            If numBeforeUse > 1 Then
                 Select Case Item(Heroes.HItem(EveItem).Index).Kind
                     Case ITEMKIND.RECOVER_HP, ITEMKIND.RECOVER_SP
                         PChooseB("誰を回復させますか？", strC)
@@ -328,8 +328,8 @@ Partial Module mdlEvent
                 End Select
             End If
         End If
-        If canceltrue2 Then
-            canceltrue2 = False
+        If cancelled Then
+            cancelled = False
         End If
         ' If EveAgain is still set here, no step in this run reached the stored resume point, and
         ' the pending wait is dropped.
@@ -344,7 +344,7 @@ Partial Module mdlEvent
     End Sub
     Public Sub MagicEvent(ByVal indexP As Integer, ByVal indexM As Integer)
         Dim i As Integer
-        Dim canceltrue2 As Boolean
+        Dim cancelled As Boolean
         Dim strC(Heroes.HeroLen) As String
         For i = 0 To Heroes.HeroLen - 1
             strC(i) = Heroes.Hero(i).Name
@@ -355,10 +355,10 @@ Partial Module mdlEvent
             EveMagic = indexM
         End If
         ' The MP check comes before any choice. A failure jumps straight to EndSelect, where
-        ' canceltrue2 keeps the MP from being spent.
+        ' cancelled keeps the MP from being spent.
         If Heroes.Hero(indexP).MP < Magic(Heroes.Hero(indexP).HMagic(EveMagic)).UseMP Then
             MsgSet("MPが足りません。")
-            canceltrue2 = True
+            cancelled = True
             GoTo EndSelect
         End If
         Select Case Magic(Heroes.Hero(indexP).HMagic(EveMagic)).Kind
@@ -373,7 +373,7 @@ Partial Module mdlEvent
                         EveAddStatus(GetPChosen(), StatusInfo.STATUSKIND.HP, RndDmg(Magic(Heroes.Hero(indexP).HMagic(EveMagic)).Num + Heroes.Hero(indexP).MStr))
                         MsgSet(strC(GetPChosen()) & "のHPが回復した!!")
                     Else
-                        canceltrue2 = True
+                        cancelled = True
                     End If
                 Else
                     PChoose("誰を回復させますか？", New String() {"全員", "キャンセル"})
@@ -384,7 +384,7 @@ Partial Module mdlEvent
                         Next i
                         MsgSet("全員のHPが回復した!!")
                     Else
-                        canceltrue2 = True
+                        cancelled = True
                     End If
                 End If
 
@@ -392,10 +392,10 @@ Partial Module mdlEvent
                 MapMove(EMANI.GRIND, 28, 5, 7)
             Case Else
                 MsgSet("この魔法は移動中は使えません。")
-                canceltrue2 = True
+                cancelled = True
         End Select
 EndSelect:
-        If canceltrue2 = False Then
+        If cancelled = False Then
             ' MP is charged only after a completed cast.
             EveAddStatus(indexP, StatusInfo.STATUSKIND.MP, -Magic(Heroes.Hero(indexP).HMagic(EveMagic)).UseMP)
             Select Case Magic(Heroes.Hero(indexP).HMagic(EveMagic)).Kind
@@ -412,8 +412,8 @@ EndSelect:
                     End If
             End Select
         End If
-        If canceltrue2 Then
-            canceltrue2 = False
+        If cancelled Then
+            cancelled = False
         End If
         If EveAgain = True Then
             EveAgain = False
@@ -831,17 +831,17 @@ RemovePeople:
         End If
     End Sub
     ''' <summary>
-    ''' re is static so the pass after each sale can set EveWait back to the step that opened the
-    ''' sell screen, keeping the script paused on that step.
+    ''' sellStep is static so the pass after each sale can set EveWait back to the step that opened
+    ''' the sell screen, keeping the script paused on that step.
     ''' </summary>
     Public Sub OpenSell(ByVal ShopName As String)
-        Static re As Integer
+        Static sellStep As Integer
         If Heroes.HItemLen > 0 Then
             If EStart() = True Then
                 PageNum = 0
                 mdlStatus.ShowSell(PageNum)
                 EveWait = EveCount + 1
-                re = EveWait
+                sellStep = EveWait
             End If
             If StaCount > 0 And PChosenSta >= 0 Then
                 ' Price 0 marks an item that cannot be sold. Other items sell for half the price
@@ -873,7 +873,7 @@ RemovePeople:
             ElseIf StaCount > 0 And PChosenSta >= 0 Then
                 If EStart() = True Then
                     mdlStatus.ShowSell(PageNum)
-                    EveWait = re
+                    EveWait = sellStep
                 End If
             End If
         Else
@@ -881,14 +881,14 @@ RemovePeople:
         End If
     End Sub
     Public Sub OpenShop(ByVal IndexS As Integer, ByVal ShopName As String)
-        ' r2 keeps the step that opened the shop, so every purchase returns the wait to it and the
-        ' script stays paused on the shop.
-        Static r2 As Integer
+        ' shopStep keeps the step that opened the shop, so every purchase returns the wait to it and
+        ' the script stays paused on the shop.
+        Static shopStep As Integer
         If EStart() = True Then
             ShopIndex = IndexS
             mdlStatus.ShowShop(ShopIndex)
             EveWait = EveCount + 1
-            r2 = EveWait
+            shopStep = EveWait
         End If
         If ShopItemNum > 0 And PChosenSta >= 0 Then
             Dim i As Integer
@@ -931,20 +931,20 @@ RemovePeople:
             End If
             If EStart() = True Then
                 mdlStatus.ShowShop(ShopIndex)
-                EveWait = r2
+                EveWait = shopStep
             End If
         End If
     End Sub
     ''' <summary>
-    ''' Same flow as OpenShop, with its own static wait point r3.
+    ''' Same flow as OpenShop, with its own static wait point shopStep.
     ''' </summary>
     Public Sub OpenShop_Enemy(ByVal IndexS As Integer, ByVal ShopName As String)
-        Static r3 As Integer
+        Static shopStep As Integer
         If EStart() = True Then
             ShopIndex = IndexS
             mdlStatus.ShowShop(ShopIndex)
             EveWait = EveCount + 1
-            r3 = EveWait
+            shopStep = EveWait
         End If
         If ShopItemNum > 0 And PChosenSta >= 0 Then
             Dim i As Integer
@@ -983,7 +983,7 @@ RemovePeople:
             End If
             If EStart() = True Then
                 mdlStatus.ShowShop(ShopIndex)
-                EveWait = r3
+                EveWait = shopStep
             End If
         End If
     End Sub
@@ -1037,13 +1037,13 @@ RemovePeople:
             ' is one byte longer than the stream because ReDim takes an upper bound. SND_MEMORY
             ' plays the wave from that buffer.
             Dim ass As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim midiB() As Byte
+            Dim waveB() As Byte
             Dim assname As String = ass.GetName().Name + ".w_" + DataStr.ToLower() + ".wav"
             Dim st As System.IO.Stream = ass.GetManifestResourceStream(assname)
-            ReDim midiB(st.Length)
-            st.Read(midiB, 0, midiB.Length)
+            ReDim waveB(st.Length)
+            st.Read(waveB, 0, waveB.Length)
             st.Close()
-            PlaySound(midiB, IntPtr.Zero, PlaySoundFlags.SND_MEMORY)
+            PlaySound(waveB, IntPtr.Zero, PlaySoundFlags.SND_MEMORY)
         End If
     End Sub
     Public Sub EveRefreshMap()

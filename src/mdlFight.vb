@@ -187,7 +187,7 @@ Module mdlFight
     Public Sub FMagicEvent(ByVal IndexP As Integer, ByVal IndexM As Integer)
         Dim ArrayCharaD As String() = ArrayChara(True)
         Dim ArrayEnemyD As String() = ArrayEnemy(True)
-        Dim ELoop2 As Boolean = True
+        Dim Decided As Boolean = True
         EveCount = 0
 
         If Heroes.Hero(IndexP).MP < Magic(Heroes.Hero(IndexP).HMagic(EveMagic)).UseMP Then
@@ -195,26 +195,26 @@ Module mdlFight
             MsgSet("MPが足りません。")
 
             '「キャンセル」を選んだとき
-            ELoop2 = False
+            Decided = False
         Else
-            Dim [CStr] As String = ""
+            Dim AskStr As String = ""
             Dim CEnemy As Boolean = False
             Dim CConf As Boolean = True
             Dim ArrayChoose As String()
             'キャラクターを選択
             Select Case Magic(Heroes.Hero(IndexP).HMagic(EveMagic)).Kind
                 Case EMAGICKIND.ATK_FIRE, EMAGICKIND.ATK_ICE, EMAGICKIND.ATK_THUNDER, EMAGICKIND.ATK_WIND '攻撃魔法
-                    [CStr] = "誰を攻撃しますか？"
+                    AskStr = "誰を攻撃しますか？"
                     CEnemy = True
                 Case EMAGICKIND.RECOVER 'HP回復魔法
-                    [CStr] = "誰を回復させますか？"
+                    AskStr = "誰を回復させますか？"
                     CEnemy = False
                 Case EMAGICKIND.STA_POISON, EMAGICKIND.STA_PARALYSIS, EMAGICKIND.STA_CONFUSION, EMAGICKIND.STA_STOP, EMAGICKIND.STA_DEATH, _
                      EMAGICKIND.SDN_STR, EMAGICKIND.SDN_DEF, EMAGICKIND.SDN_FAST, EMAGICKIND.SDN_MSTR, EMAGICKIND.SDN_MDEF '状態異常系魔法
-                    [CStr] = "誰に魔法をかけますか？"
+                    AskStr = "誰に魔法をかけますか？"
                     CEnemy = True
                 Case EMAGICKIND.SUP_STR, EMAGICKIND.SUP_DEF, EMAGICKIND.SUP_FAST, EMAGICKIND.SUP_MSTR, EMAGICKIND.SUP_MDEF '能力アップ系魔法
-                    [CStr] = "誰に魔法をかけますか？"
+                    AskStr = "誰に魔法をかけますか？"
                     CEnemy = False
                 Case EMAGICKIND.ESCAPE '逃げる魔法
                     CConf = False
@@ -222,7 +222,7 @@ Module mdlFight
                 Case EMAGICKIND.TELEPORT, EMAGICKIND.OTHER 'DQ4市/洞窟からの脱出魔法
                     MsgSet("この魔法は戦闘中は使えません。")
                     CConf = False
-                    ELoop2 = False
+                    Decided = False
             End Select
 
             If CConf Then
@@ -235,9 +235,9 @@ Module mdlFight
                 ' Mode 0 picks one target; any other Mode offers only the all-target entry and
                 ' Cancel.
                 If Magic(Heroes.Hero(IndexP).HMagic(EveMagic)).Mode = 0 Then
-                    PChoose([CStr], ArrayChoose)
+                    PChoose(AskStr, ArrayChoose)
                 Else
-                    PChoose([CStr], New String() {"全員", "キャンセル"})
+                    PChoose(AskStr, New String() {"全員", "キャンセル"})
                 End If
 
                 'キャラクターを決定
@@ -260,16 +260,16 @@ Module mdlFight
                                 SetAction(IndexP, Heroes.Hero(IndexP).HMagic(IndexM), FightInfo.FIGHT_ACT.UseMagic, 0)
                             End If
                         Else '「キャンセル」を選んだとき
-                            ELoop2 = False
+                            Decided = False
                         End If
                     End If
                 Else '「キャンセル」を選んだとき
-                    ELoop2 = False
+                    Decided = False
                 End If
             End If
         End If
 
-        If ELoop2 = False Then
+        If Decided = False Then
             If EStart() Then
                 frmMain.lblMenu(MChosen(0)).BackColor = ColorTranslator.FromWin32(ChosenColor)
                 frmMain.lblMenu(MChosen(0)).ForeColor = Color.FromArgb(255, 255, 255)
@@ -286,13 +286,13 @@ Module mdlFight
 
         If EveWait = 0 Then
             '選んだ後の再実行用
-            If ELoop2 = False Then
+            If Decided = False Then
                 EveWait = EveWait2 - 1
                 ActIndexNum -= 1
             Else
                 EveWait = EveWait2
             End If
-            ELoop2 = True
+            Decided = True
             'イベント終了後の初期化処理
             EveWait2 = 0
             '設定変更
@@ -1000,7 +1000,7 @@ Module mdlFight
 
         ' The field is squashed vertically by the cosine of VAngle. At 60 degrees the 288 px floor
         ' becomes a 144 px band starting at y = 72.
-        Dim [ShadowS] As Integer = Int(FSize * (Cos(VAngle * Math.PI / 180)))
+        Dim FloorH As Integer = Int(FSize * (Cos(VAngle * Math.PI / 180)))
         Dim grp As Graphics
         Dim hDC As IntPtr
 
@@ -1011,37 +1011,37 @@ Module mdlFight
                 ' wide of 32 px squares, so Ref 37 is at (160, 64).
                 hDC = grp.GetHdc()
                 '背景貼付
-                gra.StretchStretchBlt(hDC, gra.hMapchipS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(0, (FSize - [ShadowS]) / 2, FSize, [ShadowS]), New Rectangle((Map.Chip(PPlace.X, PPlace.Y).Ref Mod 16) * 32, (Map.Chip(PPlace.X, PPlace.Y).Ref \ 16) * 32, 32, 32), SRCCOPY)
+                gra.StretchStretchBlt(hDC, gra.hMapchipS, New Rectangle(0, 0, wh.Width, wh.Height), src, New Rectangle(0, (FSize - FloorH) / 2, FSize, FloorH), New Rectangle((Map.Chip(PPlace.X, PPlace.Y).Ref Mod 16) * 32, (Map.Chip(PPlace.X, PPlace.Y).Ref \ 16) * 32, 32, 32), SRCCOPY)
             Finally
                 grp.ReleaseHdc(hDC)
                 If Not grp Is Nothing Then grp.Dispose()
             End Try
         End With
 
-        Dim EnemyPlace(UBound(FPlace)) As TIndexNum '戦闘地点の順番（番号が大きい方から表示）
+        Dim DrawOrder(UBound(FPlace)) As TIndexNum '戦闘地点の順番（番号が大きい方から表示）
 
         ' Insertion sort by Top, largest first. Entries start with Num 0, so every Top is inserted
         ' ahead of the empty ones.
         For m As Integer = 0 To UBound(FPlace)
-            For i As Integer = 0 To UBound(EnemyPlace)
-                If FPlace(m).Top >= EnemyPlace(i).Num Then
-                    For j As Integer = UBound(EnemyPlace) - 1 To i Step -1
-                        EnemyPlace(j + 1).Index = EnemyPlace(j).Index
-                        EnemyPlace(j + 1).Num = EnemyPlace(j).Num
+            For i As Integer = 0 To UBound(DrawOrder)
+                If FPlace(m).Top >= DrawOrder(i).Num Then
+                    For j As Integer = UBound(DrawOrder) - 1 To i Step -1
+                        DrawOrder(j + 1).Index = DrawOrder(j).Index
+                        DrawOrder(j + 1).Num = DrawOrder(j).Num
                     Next j
-                    EnemyPlace(i).Index = m
-                    EnemyPlace(i).Num = FPlace(m).Top
+                    DrawOrder(i).Index = m
+                    DrawOrder(i).Num = FPlace(m).Top
                     Exit For
                 End If
             Next i
         Next m
 
         'すでに配置場所がどうか考慮
-        For i As Integer = UBound(EnemyPlace) To 0 Step -1
+        For i As Integer = UBound(DrawOrder) To 0 Step -1
             ' Drawing runs from the smallest Top to the largest, so characters lower on screen are
             ' painted over those behind them.
-            If FightChara(EnemyPlace(i).Index).Death = False Then
-                FCharaLoad(wh, src, EnemyPlace(i).Index)
+            If FightChara(DrawOrder(i).Index).Death = False Then
+                FCharaLoad(wh, src, DrawOrder(i).Index)
             End If
         Next i
     End Sub
@@ -2065,10 +2065,10 @@ Module mdlFight
     ''' <remarks></remarks>
     Public Sub FAdjustObject()
         If EStart() Then
-            Dim len As Integer = -1
+            Dim FirstLiving As Integer = -1
             For i As Integer = Heroes.HeroLen To Heroes.HeroLen + FEnemyNum - 1
                 If FightChara(i).Death = False Then
-                    len = i
+                    FirstLiving = i
                     Exit For
                 End If
             Next i
@@ -2079,7 +2079,7 @@ Module mdlFight
                     If FightChara(FightChara(i).Action.Obj).Death = True Then
                         ' Heroes aimed at a dead enemy switch to the first living one, or to -1
                         ' when none is left.
-                        FightChara(i).Action.Obj = len
+                        FightChara(i).Action.Obj = FirstLiving
                     End If
                 End If
             Next i

@@ -64,7 +64,7 @@ Partial Module mdlStatus
     Public Sub ShowData(ByVal Mode As Boolean)
         'modeがtrueならセーブ、falseでロード
         Dim I As Integer
-        Dim Head As String
+        Dim DataPath As String
 
         If Mode Then
             frmMain.fraStatus.Text = "セーブ"
@@ -83,10 +83,10 @@ Partial Module mdlStatus
 
             ' Pads the slot number to two digits, so row 0 reads d00.dat and row 14 reads d14.dat.
             ' The number shown to the player is one higher.
-            Head = New String("0", 2 - Len(CStr(I))) & I.ToString
-            Head = Application.StartupPath & "\data\d" & Head & ".dat"
+            DataPath = New String("0", 2 - Len(CStr(I))) & I.ToString
+            DataPath = Application.StartupPath & "\data\d" & DataPath & ".dat"
             ' Dir returns an empty string when no file matches.
-            If Dir(Head) <> "" Then
+            If Dir(DataPath) <> "" Then
                 frmMain.lblStatus(I + StaCount).Text = "データあり"
             Else
                 frmMain.lblStatus(I + StaCount).Text = "データなし"
